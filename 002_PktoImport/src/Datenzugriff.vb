@@ -275,7 +275,7 @@ Public Module Datenzugriff
         For Each b In zeilen
             If b.BewegungKey > 0 Then unerledigte.Add(b.BewegungKey)
         Next
-        For Each langliste In w.Rueckmeldungen.Values
+        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
             For Each r In langliste
                 ' The comparison is binary under the default Option Compare, so 'Confirmed'
                 ' counts as not confirmed. This matches the IstWiderspruch test in
@@ -318,7 +318,7 @@ Public Module Datenzugriff
         For Each b In zeilen
             If b.SollKopfKey.HasValue Then koepfe.Add(b.SollKopfKey.Value)
         Next
-        For Each langliste In w.Rueckmeldungen.Values
+        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
             For Each r In langliste
                 If r.KopfKey > 0 AndAlso r.Decision <> "confirmed" Then
                     koepfe.Add(r.KopfKey)
@@ -355,7 +355,7 @@ Public Module Datenzugriff
                 stichtage.Add(b.UebertragBis)
             End If
         Next
-        For Each stichtag In stichtage
+        For Each stichtag As String In stichtage
             ' Balances are keyed by the stichtag string as given, so two spellings of the same
             ' day are loaded and stored separately.
             LadeSalden(verbindung, transaktion, w, stichtag, partner)
@@ -365,7 +365,7 @@ Public Module Datenzugriff
         For Each partnerFirma In LadeFirmen(verbindung, partner, transaktion)
             w.Firmen(partnerFirma.Key) = partnerFirma.Value
         Next
-        For Each langliste In w.Rueckmeldungen.Values
+        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
             For Each r In langliste
                 ' Rueckmeldungen can name Ladungstraeger that no batch row has. Their names
                 ' are added here, which is why this comes after LadeRueckmeldungen.

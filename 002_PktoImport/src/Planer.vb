@@ -338,7 +338,7 @@ Public Module Planer
                     p.Zeile.CloudConfirmationId, p.Zeile.LtKey))
             Dim zeilen = g.ToList()
             Dim bestaeg = zeilen(0).Zeile
-            If zeilen.Count(Function(p) p.Urteil = Urteil.Widerspruch) < 2 _
+            If zeilen.Where(Function(p) p.Urteil = Urteil.Widerspruch).Count() < 2 _
                     Then Continue For
             If zeilen.Any(Function(p) p.Zeile.IstZustimmung) Then Continue For
             If welt.Rueckmeldung(bestaeg.CloudConfirmationId, bestaeg.LtKey) _
@@ -417,8 +417,8 @@ Public Module Planer
 
     Private Function StrittigeLts(welt As Weltbild, vorgang As String) As Integer
         Return welt.LadungstraegerDer(vorgang) _
-            .Count(Function(l) welt.Rueckmeldung(vorgang, l) _
-                .Any(Function(r) r.Decision <> "confirmed"))
+            .Where(Function(l) welt.Rueckmeldung(vorgang, l) _
+                .Any(Function(r) r.Decision <> "confirmed")).Count()
     End Function
 
     Private Function Sammelabsatzort(welt As Weltbild,
@@ -426,7 +426,7 @@ Public Module Planer
             ltKey As Long, tpKey As Long) As Long
         Dim lt = welt.Lt(ltKey)
         Dim strittig = welt.LadungstraegerDer(vorgang) _
-            .Count(Function(l) WarSammelzettel(welt, vorgang, l)) > 1
+            .Where(Function(l) WarSammelzettel(welt, vorgang, l)).Count() > 1
         Dim koepfe As New List(Of Long)
         For Each r In welt.Rueckmeldung(vorgang, ltKey)
             If r.BewegungKey <= 0 OrElse r.Decision = "confirmed" Then Continue For
@@ -488,8 +488,8 @@ Public Module Planer
             ltKey As Long) As Boolean
         Dim rueck = welt.Rueckmeldung(vorgang, ltKey)
         If rueck.Any(Function(r) r.Decision = "confirmed") Then Return False
-        Return rueck.Count(Function(r) r.BewegungKey > 0 AndAlso
-            r.Status = "imported") >= 2
+        Return rueck.Where(Function(r) r.BewegungKey > 0 AndAlso
+            r.Status = "imported").Count() >= 2
     End Function
 
     ''' <summary>
@@ -537,10 +537,10 @@ Public Module Planer
                     .Where(Function(t) t.BewegungKey > 0 AndAlso
                         t.Decision <> "confirmed") _
                     .Select(Function(t) t.BewegungKey).Distinct().Count()
-            rueckanz = Math.Max(rueckanz, erg.Ergebnisse.Count(Function(p) _
+            rueckanz = Math.Max(rueckanz, erg.Ergebnisse.Where(Function(p) _
                 p.Zeile.IstBuchungsgenau AndAlso Not p.Zeile.IstZustimmung AndAlso
                 Weltbild.RueckmeldungSchluessel(p.Zeile.CloudConfirmationId,
-                p.Zeile.LtKey) = g.Key))
+                p.Zeile.LtKey) = g.Key).Count())
             absaetze.Add(Texte.Sammelabsatz(welt, g.Value, zeilen,
                 korrekturen, rueckanz, OrteDerRueckmeldung(welt, orte,
                 zeilen(0).Zeile.CloudConfirmationId), heute))

@@ -447,9 +447,9 @@ Public Module Texte
         For Each l As Long In welt.LadungstraegerDer(vorgang)
             ' Counts only rows whose Decision is exactly "confirmed" (case-sensitive), whose
             ' BewegungKey is positive, and which are not already shown.
-            Dim anders As Integer = welt.Rueckmeldung(vorgang, l).Count(
+            Dim anders As Integer = welt.Rueckmeldung(vorgang, l).Where(
                 Function(r) r.BewegungKey > 0 AndAlso r.Decision = "confirmed" AndAlso
-                            Not gezeigt.Contains(r.BewegungKey))
+                            Not gezeigt.Contains(r.BewegungKey)).Count()
             ' Produces e.g. "3 weiteren X-Buchungen". More than five LTs are shortened by
             ' BelegListe to "und N weitere".
             If anders > 0 Then weitereBuchungen.Add(anders.ToString(CultureInfo.InvariantCulture) & " weiteren " &
@@ -480,7 +480,7 @@ Public Module Texte
             Function(p) p.Urteil = Urteil.WiderspruchZumSaldo).ToList()
         ' spaete Zustimmungen zu Buchungen, denen frueher widersprochen wurde
         Dim spaet As List(Of Pruefergebnis) = zeilen.Where(
-            Function(p) (p.Urteil = Urteil.Zustimmung OrElse p.Urteil = Urteil.BereitsBestaetigt) AndAlso
+            Function(p) (p.Urteil = Urteil.WirdGruen OrElse p.Urteil = Urteil.BereitsBestaetigt) AndAlso
                         p.FruehererWiderspruchUm.HasValue).ToList()
         Dim gegenUebertrag As List(Of Pruefergebnis) = zeilen.Where(
             Function(p) p.Urteil = Urteil.WiderspruchZumUebertrag).ToList()
@@ -545,8 +545,8 @@ Public Module Texte
                         p.FruehererWiderspruchUm.Value.ToString(CultureInfo.InvariantCulture))
             Dim vorgruen As List(Of Pruefergebnis) = uebertrag.ToList()
             Dim erster As Pruefergebnis = vorgruen(0)
-            Dim sofort As Integer = vorgruen.Count(Function(p) p.Urteil = Urteil.WirdGruen)
-            Dim spaeter As Integer = vorgruen.Count(Function(p) p.Urteil = Urteil.BereitsBestaetigt)
+            Dim sofort As Integer = vorgruen.Where(Function(p) p.Urteil = Urteil.WirdGruen).Count()
+            Dim spaeter As Integer = vorgruen.Where(Function(p) p.Urteil = Urteil.BereitsBestaetigt).Count()
             Dim teile As New List(Of String)()
             If sofort > 0 Then teile.Add(Anzahl(sofort, "Buchung ist", "Buchungen sind") & " jetzt grün")
             If spaeter > 0 Then teile.Add(Anzahl(spaeter, "Buchung war", "Buchungen waren") & " bereits grün und " &
@@ -644,10 +644,10 @@ Public Module Texte
             belege.Add(Beleg(welt.Kopf(ziel), ziel))
         Next
         teile.Add("Betroffene Belege: " & BelegListe(belege) & ".")
-        Dim bereitsBestaetigt As Integer = widersprueche.Count(Function(p) p.WarSchonGruen)
+        Dim bereitsBestaetigt As Integer = widersprueche.Where(Function(p) p.WarSchonGruen).Count()
         If bereitsBestaetigt = 1 Then teile.Add("Darunter 1 Buchung, die bereits bestätigt war; sie bleibt grün.")
         If bereitsBestaetigt > 1 Then teile.Add("Darunter " & bereitsBestaetigt & " Buchungen, die bereits bestätigt waren; sie bleiben grün.")
-        Dim geaendert As Integer = widersprueche.Count(Function(p) p.Geaendert)
+        Dim geaendert As Integer = widersprueche.Where(Function(p) p.Geaendert).Count()
         If geaendert = 1 Then teile.Add("Darunter 1 Buchung, die nach dem Versand geändert wurde.")
         If geaendert > 1 Then teile.Add("Darunter " & geaendert & " Buchungen, die nach dem Versand geändert wurden.")
         ' Saldo lines are written only for the first objection's LT.
@@ -838,13 +838,13 @@ Public Module Texte
             Dim z As Bestaetigung = alle(0).Zeile
             Dim b As String = welt.Firma(z.TpKey)
             Dim zeit As String = "4|" & b & "|" & z.Zeitpunkt.ToString(CultureInfo.InvariantCulture)
-            Dim gruen As Integer = alle.Count(Function(p) p.Urteil = Urteil.WirdGruen)
+            Dim gruen As Integer = alle.Where(Function(p) p.Urteil = Urteil.WirdGruen).Count()
             If gruen > 0 Then erg.Vorschauzeilen.Add(Erledigt(b, z, heute, zeit & "|1", Anzahl(gruen, "Buchung wird", "Buchungen werden") & " grün."))
-            Dim schon As Integer = alle.Count(Function(p) p.Urteil = Urteil.BereitsBestaetigt)
+            Dim schon As Integer = alle.Where(Function(p) p.Urteil = Urteil.BereitsBestaetigt).Count()
             If schon > 0 Then
                 ' Bookings the Eigenfirma had marked as confirmed itself get one of three
                 ' wordings: the only booking, exactly one of several, or several.
-                Dim versand As Integer = alle.Count(Function(p) p.Urteil = Urteil.BereitsBestaetigt AndAlso p.VonASelbst)
+                Dim versand As Integer = alle.Where(Function(p) p.Urteil = Urteil.BereitsBestaetigt AndAlso p.VonASelbst).Count()
                 Dim eigene As String = welt.Firma(welt.EigenfirmaTpKey)
                 Dim text As String = Anzahl(schon, "Buchung ist", "Buchungen sind") & " bereits bestätigt – nichts zu tun."
                 If versand > 0 Then
@@ -860,10 +860,10 @@ Public Module Texte
             End If
             ' Changed bookings are split by IstUebertrag, because consents given through the
             ' Übertrag get their own text.
-            Dim geaend As Integer = alle.Count(Function(p) p.Urteil = Urteil.InzwischenGeaendert AndAlso Not p.Zeile.IstUebertrag)
+            Dim geaend As Integer = alle.Where(Function(p) p.Urteil = Urteil.InzwischenGeaendert AndAlso Not p.Zeile.IstUebertrag).Count()
             If geaend > 0 Then erg.Vorschauzeilen.Add(Erledigt(b, z, heute, zeit & "|3",
                 Anzahl(geaend, "Zustimmung betrifft eine Buchung, die", "Zustimmungen betreffen Buchungen, die") & " inzwischen geändert " & If(geaend = 1, "wurde. Sie wird", "wurden. Sie werden") & " nicht grün, " & "und " & b & " bekommt sie mit der nächsten Aufstellung neu."))
-            Dim geaendUe As Integer = alle.Count(Function(p) p.Urteil = Urteil.InzwischenGeaendert AndAlso p.Zeile.IstUebertrag)
+            Dim geaendUe As Integer = alle.Where(Function(p) p.Urteil = Urteil.InzwischenGeaendert AndAlso p.Zeile.IstUebertrag).Count()
             If geaendUe > 0 Then erg.Vorschauzeilen.Add(Erledigt(b, z, heute, zeit & "|4",
                 Anzahl(geaendUe, "Zustimmung betrifft eine Buchung", "Zustimmungen betreffen Buchungen") & " aus dem Übertrag. " & If(geaendUe = 1, "Sie wird nicht grün, weil sie nach der Zustimmung geändert wurde. ", "Sie werden nicht grün, weil sie nach der Zustimmung geändert wurden. ") & b & " bekommt den Übertrag nur als Summe vorgelegt."))
         Next

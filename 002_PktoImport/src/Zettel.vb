@@ -122,7 +122,7 @@ Public Class Importergebnis
         End Get
     End Property
     Public Function Anzahl(welches As Urteil) As Integer
-        Return _ergebnisse.Count(Function(e) e.Urteil = welches)
+        Return _ergebnisse.Where(Function(e) e.Urteil = welches).Count()
     End Function
     Public ReadOnly Property Hinweise As List(Of Hinweisergebnis)
         Get
@@ -168,18 +168,18 @@ Public Class Importergebnis
         Get
             ' Every note slip falls in exactly one of the new and extended counts, so the two add
             ' up to the number of slips.
-            Return _zettel.Count(Function(z) z.Neu)
+            Return _zettel.Where(Function(z) z.Neu).Count()
         End Get
     End Property
     Public ReadOnly Property AnzahlErgaenzteZettel As Integer
         Get
-            Return _zettel.Count(Function(z) Not z.Neu)
+            Return _zettel.Where(Function(z) Not z.Neu).Count()
         End Get
     End Property
     Public ReadOnly Property AnzahlNurZurKenntnis As Integer
         Get
             ' Sums results judged NichtUebernommen and hints whose BezugsKopfKey is not positive.
-            Return Anzahl(Urteil.NichtUebernommen) + _hinweise.Count(Function(h) Not h.Zustellbar)
+            Return Anzahl(Urteil.NichtUebernommen) + _hinweise.Where(Function(h) Not h.Zustellbar).Count()
         End Get
     End Property
 End Class
