@@ -7,4 +7,4 @@ bash "$oben/scripts/datenbank.sh" pkto_test --neu
 export PKTO_TEST_DB="Host=127.0.0.1;Port=$port;Username=postgres;Database=pkto_test"
 cd "$oben"
 dotnet build PktoImport.slnx
-xvfb-run -a dotnet test PktoImport.slnx --no-build
+xvfb-run -a dotnet test PktoImport.slnx --no-build -m:1
