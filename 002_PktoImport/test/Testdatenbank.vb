@@ -50,12 +50,22 @@ Public Class Testdatenbank
     End Function
 
     ''' <summary>Eine offene Antwort des Partners zu einer Bewegung, mit den Soll-Angaben, wie die Buchung jetzt steht.</summary>
-    Public Function Antwort(vorgang As String, bewegungKey As Long, decision As String) As Long
+    Public Function Antwort(vorgang As String, bewegungKey As Long, decision As String, Optional tag As Integer = 1) As Long
         Return CLng(Wert("INSERT INTO pkto_ext.saldo_bestaetigung (cloud_confirmation_id, stichtag, tp_key, lt_key, bewegung_key," &
                          " decision, bestaetigt_von, bestaetigt_um_zeit, soll_kopf_key, soll_tp1_key, soll_tp2_key, soll_tp1_lt, soll_tp2_lt, soll_zeit)" &
                          " SELECT @p0, '2026-11-30', 2, b.lt_key, b.key, @p1, 'web', @p2, k.key, k.tp1_key, k.tp2_key, b.tp1_lt, b.tp2_lt, k.zeit" &
                          " FROM bewegungen b JOIN bewegungen_kopf k ON k.key = b.bewegungen_kopf_key WHERE b.key = @p3 RETURNING key",
-                         vorgang, decision, CDec(Buchungstag + 86400), bewegungKey))
+                         vorgang, decision, CDec(Buchungstag + tag * 86400), bewegungKey))
+    End Function
+
+    ''' <summary>Eine offene Antwort des Partners ohne Buchung: zum Saldo per 30.11.2026 oder zum Übertrag bis uebertragBis.</summary>
+    Public Function Saldoantwort(vorgang As String, decision As String, Optional uebertragBis As String = Nothing,
+                                 Optional korrektur As Decimal? = Nothing) As Long
+        Return CLng(Wert("INSERT INTO pkto_ext.saldo_bestaetigung (cloud_confirmation_id, stichtag, tp_key, lt_key, bewegung_key," &
+                         " decision, bestaetigt_von, bestaetigt_um_zeit, uebertrag_bis, korrektur_menge)" &
+                         " VALUES (@p0, '2026-11-30', 2, 10, 0, @p1, 'web', @p2, @p3, @p4) RETURNING key",
+                         vorgang, decision, CDec(Buchungstag + 86400), If(uebertragBis, CObj(DBNull.Value)),
+                         If(korrektur.HasValue, CObj(korrektur.Value), DBNull.Value)))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
