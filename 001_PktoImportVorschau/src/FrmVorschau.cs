@@ -119,6 +119,8 @@ namespace PktoImport.Vorschau
                 menue?.Dispose();
             }
             base.Dispose(disposing);
+            // Disposing the label does not free the bold font made for it.
+            if (disposing) _lblWarnung.Font.Dispose();
         }
 
         private void Anordnen()

@@ -149,6 +149,17 @@ Public Class PlanerTests
             Assert.Equal({c(0), d(0)}, erg.Zettel.Select(Function(z) z.KopfKey))
             Assert.Contains("Beleg B-1: Europalette, 10.11.2026, 5 Stück Eingang: zugestimmt (hatte am 11.11.2026 widersprochen); die Buchung ist jetzt grün", erg.Zettel(0).Block)
             Assert.Contains("Europalette, 10.11.2026, 2 Stück Eingang: zugestimmt (hatte am 11.11.2026 widersprochen); die Buchung ist jetzt grün", erg.Zettel(1).Block)
+            Assert.StartsWith("Confirm 13.11.2026 · Partner hat 1 Buchung zugestimmt", erg.Zettel(1).Block)
+        End Using
+        ' Der frühere Widerspruch galt dem Übertrag: die Zustimmung steht in der Übertrag-Zeile.
+        Using db As New Testdatenbank()
+            Dim b = db.Beleg("B-1", 5, 0)
+            db.Saldoantwort("V-1", "rejected", "2026-11-15")
+            db.Antwort("V-2", b(1), "confirmed", 3)
+            Dim kontext As New Testkontext(db.Verbindung)
+            Dim erg = New Importlauf().Vorschau(kontext)
+            Assert.Equal("WiderspruchZumUebertrag/imported,WirdGruen/imported", Urteile(erg))
+            Assert.Contains("Übertrag Europalette bis 15.11.2026: zugestimmt (hatte am 11.11.2026 widersprochen); 1 Buchung ist jetzt grün (B-1).", erg.Zettel(0).Block)
         End Using
     End Sub
 
