@@ -37,5 +37,5 @@ if [ "${2:-}" = --neu ]; then
 fi
 if [ -z "$(sql -d postgres -tAc "SELECT 1 FROM pg_database WHERE datname = '$name'")" ]; then
   sql -d postgres -c "CREATE DATABASE \"$name\""
-  sql -d "$name" -f "$oben/002_PktoImport/sql/pkto_schema.sql"
+  sql -d "$name" -f "$oben/PktoImport/sql/pkto_schema.sql"
 fi

@@ -6,6 +6,6 @@ oben=$(cd "$(dirname "$0")/.." && pwd)
 port=${PKTO_PGPORT:-55432}
 bash "$oben/scripts/datenbank.sh" pkto
 export PKTO_DB=${PKTO_DB:-"Host=127.0.0.1;Port=$port;Username=postgres;Database=pkto"}
-dotnet build "$oben/001_PktoImportVorschau/beispiel/PktoImportBeispiel.csproj" -nologo -v q
-exe=$oben/001_PktoImportVorschau/beispiel/bin/Debug/net48/PktoImportBeispiel.exe
+dotnet build "$oben/PktoImport.Vorschau/beispiel/PktoImportBeispiel.csproj" -nologo -v q
+exe=$oben/PktoImport.Vorschau/beispiel/bin/Debug/net48/PktoImportBeispiel.exe
 if [ -n "${DISPLAY:-}" ]; then exec mono "$exe"; else exec xvfb-run -a mono "$exe"; fi
