@@ -260,8 +260,8 @@ Public Module Datenzugriff
         For Each b In zeilen
             vorgangsbelege.Add(b.CloudConfirmationId)
         Next
-        For Each toene In w.FruehereEntscheidungen.Values
-            For Each t In toene
+        For Each entscheidungen In w.FruehereEntscheidungen.Values
+            For Each t In entscheidungen
                 ' Only objections add their Vorgang, so an earlier consent is not followed
                 ' further. The HashSet makes a Vorgang with several positions one entry.
                 If t.IstWiderspruch Then vorgangsbelege.Add(t.Vorgang)
@@ -275,8 +275,8 @@ Public Module Datenzugriff
         For Each b In zeilen
             If b.BewegungKey > 0 Then unerledigte.Add(b.BewegungKey)
         Next
-        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
-            For Each r In langliste
+        For Each rueckmeldungen As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
+            For Each r In rueckmeldungen
                 ' The comparison is binary under the default Option Compare, so 'Confirmed'
                 ' counts as not confirmed. This matches the IstWiderspruch test in
                 ' LadeFruehereEntscheidungen.
@@ -318,8 +318,8 @@ Public Module Datenzugriff
         For Each b In zeilen
             If b.SollKopfKey.HasValue Then koepfe.Add(b.SollKopfKey.Value)
         Next
-        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
-            For Each r In langliste
+        For Each rueckmeldungen As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
+            For Each r In rueckmeldungen
                 If r.KopfKey > 0 AndAlso r.Decision <> "confirmed" Then
                     koepfe.Add(r.KopfKey)
                 End If
@@ -365,8 +365,8 @@ Public Module Datenzugriff
         For Each partnerFirma In LadeFirmen(verbindung, partner, transaktion)
             w.Firmen(partnerFirma.Key) = partnerFirma.Value
         Next
-        For Each langliste As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
-            For Each r In langliste
+        For Each rueckmeldungen As List(Of Rueckmeldungszeile) In w.Rueckmeldungen.Values
+            For Each r In rueckmeldungen
                 ' Rueckmeldungen can name Ladungstraeger that no batch row has. Their names
                 ' are added here, which is why this comes after LadeRueckmeldungen.
                 ladungstraeger.Add(r.LtKey)
@@ -429,12 +429,12 @@ Public Module Datenzugriff
                     ' each list in key order.
                     Dim schluessel As String =
                         Weltbild.RueckmeldungSchluessel(leser.GetString(1), r.LtKey)
-                    Dim langliste As List(Of Rueckmeldungszeile) = Nothing
-                    If Not w.Rueckmeldungen.TryGetValue(schluessel, langliste) Then
-                        langliste = New List(Of Rueckmeldungszeile)()
-                        w.Rueckmeldungen(schluessel) = langliste
+                    Dim rueckmeldungen As List(Of Rueckmeldungszeile) = Nothing
+                    If Not w.Rueckmeldungen.TryGetValue(schluessel, rueckmeldungen) Then
+                        rueckmeldungen = New List(Of Rueckmeldungszeile)()
+                        w.Rueckmeldungen(schluessel) = rueckmeldungen
                     End If
-                    langliste.Add(r)
+                    rueckmeldungen.Add(r)
                 End While
             End Using
         End Using
@@ -506,12 +506,12 @@ Public Module Datenzugriff
             Using leser As NpgsqlDataReader = c.ExecuteReader()
                 While leser.Read()
                     Dim positionsKey As Long = leser.GetInt64(0)
-                    Dim toene As List(Of FruehererWiderspruch) = Nothing
-                    If Not w.FruehereEntscheidungen.TryGetValue(positionsKey, toene) Then
-                        toene = New List(Of FruehererWiderspruch)()
-                        w.FruehereEntscheidungen(positionsKey) = toene
+                    Dim entscheidungen As List(Of FruehererWiderspruch) = Nothing
+                    If Not w.FruehereEntscheidungen.TryGetValue(positionsKey, entscheidungen) Then
+                        entscheidungen = New List(Of FruehererWiderspruch)()
+                        w.FruehereEntscheidungen(positionsKey) = entscheidungen
                     End If
-                    toene.Add(New FruehererWiderspruch() With {
+                    entscheidungen.Add(New FruehererWiderspruch() With {
                         .Zeit = leser.GetDecimal(1),
                         .Vorgang = leser.GetString(2),
                         .LtKey = leser.GetInt64(3),
@@ -627,8 +627,8 @@ Public Module Datenzugriff
                                 w As Weltbild)
         ' Die Vorgaenge der frueheren Widersprueche je Position.
         Dim vorgangsbelege As New HashSet(Of String)()
-        For Each toene In w.FruehereEntscheidungen.Values
-            For Each t As FruehererWiderspruch In toene
+        For Each entscheidungen In w.FruehereEntscheidungen.Values
+            For Each t As FruehererWiderspruch In entscheidungen
                 ' Empty Vorgang numbers are skipped because strpos with an empty search string
                 ' returns 1 in PostgreSQL, so a single empty entry would select every note of
                 ' these heads.
@@ -637,8 +637,8 @@ Public Module Datenzugriff
         Next
 
         ' Dazu die Vorgaenge der Uebertragswidersprueche.
-        For Each cz As FruehererWiderspruch In w.UebertragWidersprueche
-            If cz.Vorgang <> "" Then vorgangsbelege.Add(cz.Vorgang)
+        For Each widerspruch As FruehererWiderspruch In w.UebertragWidersprueche
+            If widerspruch.Vorgang <> "" Then vorgangsbelege.Add(widerspruch.Vorgang)
         Next
         If vorgangsbelege.Count = 0 OrElse koepfe.Count = 0 Then Return
         ' Matches are plain substring hits found by strpos, so a Vorgang number also matches

@@ -1,10 +1,10 @@
 Public Class Kopfstand
 
-    Public Property Key As Long     '(Kopfstand)
+    Public Property Key As Long
     Public Property Tp1Key As Long
     Public Property Tp2Key As Long
     Public Property Zeit As Decimal
-    Public Property Belegnr As String = ""  '(Kopfstand)
+    Public Property Belegnr As String = ""
 
 
     ''' <summary>

@@ -103,22 +103,22 @@ Public Module Planer
 
         Public Sub LetzterWiderspruch(p As Pruefergebnis)
             Dim z = p.Zeile
-            Dim seKey = z.Zeitpunkt
-            Dim frueh = _welt.LetzteEntscheidungVor(z.BewegungKey, seKey, z.TpKey)
+            Dim zeitpunkt = z.Zeitpunkt
+            Dim frueh = _welt.LetzteEntscheidungVor(z.BewegungKey, zeitpunkt, z.TpKey)
             Dim imPlan As Pruefergebnis = Nothing
             If Not _letzte.TryGetValue(Schluessel(p), imPlan) OrElse
-                imPlan.Zeile.Zeitpunkt >= seKey Then imPlan = Nothing
-            Dim kandidatKey As Decimal = Decimal.MinValue
+                imPlan.Zeile.Zeitpunkt >= zeitpunkt Then imPlan = Nothing
+            Dim kandidatZeit As Decimal = Decimal.MinValue
             Dim kandidatImport As FruehererWiderspruch = Nothing
             Dim kandidatPlan As Pruefergebnis = Nothing
             Dim kandidatWiderspruch As Boolean = False
             If frueh IsNot Nothing Then
-                kandidatKey = frueh.Zeit
+                kandidatZeit = frueh.Zeit
                 kandidatImport = frueh
                 kandidatWiderspruch = frueh.IstWiderspruch
             End If
-            If imPlan IsNot Nothing AndAlso imPlan.Zeile.Zeitpunkt > kandidatKey Then
-                kandidatKey = imPlan.Zeile.Zeitpunkt
+            If imPlan IsNot Nothing AndAlso imPlan.Zeile.Zeitpunkt > kandidatZeit Then
+                kandidatZeit = imPlan.Zeile.Zeitpunkt
                 kandidatImport = Nothing
                 kandidatPlan = imPlan
                 kandidatWiderspruch = Not imPlan.Zeile.IstZustimmung
@@ -130,9 +130,9 @@ Public Module Planer
                 Dim sollZeit = If(p.Ist IsNot Nothing, p.Ist.Zeit,
                     If(z.SollZeit.HasValue, z.SollZeit.Value, 0D))
                 Dim u = _welt.LetzteUebertragAntwortVor(z.TpKey, z.LtKey,
-                    sollZeit, seKey)
-                If u IsNot Nothing AndAlso u.Zeit > kandidatKey Then
-                    kandidatKey = u.Zeit
+                    sollZeit, zeitpunkt)
+                If u IsNot Nothing AndAlso u.Zeit > kandidatZeit Then
+                    kandidatZeit = u.Zeit
                     kandidatImport = u
                     kandidatPlan = Nothing
                     kandidatWiderspruch = u.IstWiderspruch
@@ -141,9 +141,9 @@ Public Module Planer
                 If _uebertrag.TryGetValue(PartnerLt(z), liste) Then
                     For Each a In liste
                         Dim az = a.Antwort.Zeile.Zeitpunkt
-                        If az < seKey AndAlso az > kandidatKey AndAlso
+                        If az < zeitpunkt AndAlso az > kandidatZeit AndAlso
                                 sollZeit < a.Grenze Then
-                            kandidatKey = az
+                            kandidatZeit = az
                             kandidatImport = Nothing
                             kandidatPlan = a.Antwort
                             kandidatWiderspruch = Not a.Antwort.Zeile.IstZustimmung
@@ -157,7 +157,7 @@ Public Module Planer
             Else
                 p.FruehererImport = kandidatImport
             End If
-            p.FruehererWiderspruchUm = kandidatKey
+            p.FruehererWiderspruchUm = kandidatZeit
         End Sub
 
         ''' <summary>
@@ -457,7 +457,7 @@ Public Module Planer
                 koepfe.Add(bezugsKey)
         Next
         Dim bester = Juengster(welt, koepfe, tpKey)
-        Uebertragsort = If(bester > 0, bester, -1)
+        Return If(bester > 0, bester, -1)
     End Function
 
     Private Function LiesSpur(welt As Weltbild,
@@ -718,15 +718,15 @@ Public Module Planer
         For Each p In erg.Ergebnisse.OrderBy(Function(x) x.Zeile.Key)
             text.Append("Z").Append(p.Zeile.Key).Append("|").Append(CInt(p.Urteil)).
                 Append("|").Append(p.ZielKopfKey).Append("|").Append(p.NeuerStatus).
-                Append("|").Append(p.Bemerkung).Append(Convert.ToChar(10))
+                Append("|").Append(p.Bemerkung).Append(ControlChars.Lf)
         Next
         For Each z In erg.Zettel
             text.Append("K").Append(z.KopfKey).Append("|").Append(z.Neu).
-                Append("|").Append(z.Block).Append(Convert.ToChar(10))
+                Append("|").Append(z.Block).Append(ControlChars.Lf)
         Next
         For Each b In erg.Hinweise
             text.Append("H").Append(b.Hinweis.Key).Append("|").
-                Append(b.BezugsKopfKey).Append(Convert.ToChar(10))
+                Append(b.BezugsKopfKey).Append(ControlChars.Lf)
         Next
         Using sha = SHA256.Create()
             Dim h = sha.ComputeHash(Encoding.UTF8.GetBytes(text.ToString()))

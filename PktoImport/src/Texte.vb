@@ -17,7 +17,7 @@ Public Module Texte
     ''' <summary>
     ''' Umbruch joins all paragraph lines, including paragraphs that Spur rebuilds.
     ''' </summary>
-    Public ReadOnly Umbruch As String = Convert.ToChar(13) & Convert.ToChar(10)
+    Public ReadOnly Umbruch As String = ControlChars.CrLf
 
     ' Zahlenformat in deutscher Schreibweise: Punkt als Tausender-, Komma als Dezimaltrenner
     Private ReadOnly Deutsch As CultureInfo = CultureInfo.GetCultureInfo("de-DE")
@@ -180,7 +180,7 @@ Public Module Texte
     Public Function AngabenJetzt(ByVal welt As Weltbild, ByVal ist As Buchungsstand, ByVal heute As Date) As String
         Dim sicht() As Integer = SichtVonA(welt.EigenfirmaTpKey, ist.Tp1Key, ist.Tp2Key, ist.Tp1Lt, ist.Tp2Lt)
         Dim mengenText As String = If(sicht Is Nothing, "", ", " & Mengen(sicht(0), sicht(1)))
-        Return welt.Lt(ist.LtKey) & ", " & Datum(New Decimal?(ist.Zeit), heute) & mengenText
+        Return welt.Lt(ist.LtKey) & ", " & Datum(ist.Zeit, heute) & mengenText
     End Function
 
     ''' <summary>
@@ -284,8 +284,8 @@ Public Module Texte
             Dim aktuell As New List(Of String)()
             ' Split on LF and then trim a trailing CR, so both CRLF and bare LF texts are handled.
             ' Paragraphs found here are always rejoined with Umbruch.
-            For Each rohzeile As String In kopf.Split(Convert.ToChar(10))
-                Dim zeile As String = rohzeile.TrimEnd(Convert.ToChar(13))
+            For Each rohzeile As String In kopf.Split(ControlChars.Lf)
+                Dim zeile As String = rohzeile.TrimEnd(ControlChars.Cr)
                 aktuell.Add(zeile)
                 Dim innen As String = zeile.Trim()
                 If innen.StartsWith(VorgangVorne, StringComparison.Ordinal) Then
@@ -323,7 +323,7 @@ Public Module Texte
     ''' </summary>
     Public Function IstSammelabsatz(ByVal absatz As String, ByVal lt As String, ByVal nameNoetig As Boolean) As Boolean
         If String.IsNullOrEmpty(absatz) Then Return False
-        For Each zeile As String In absatz.Split(Convert.ToChar(10))
+        For Each zeile As String In absatz.Split(ControlChars.Lf)
             ' The first form is the Kurzform written by Sammelabsatz. Without nameNoetig, any line
             ' containing SammelKeiner counts. With it, the regex also requires " widerspricht
             ' <number> <LT>-Buchungen mit ". The LT name is escaped, so regex characters in it
@@ -505,12 +505,12 @@ Public Module Texte
         ' decide the "nennt eine andere Zahl" wording and supply the partner's figures in
         ' Saldozeilen.
         Dim quellen As List(Of Pruefergebnis) = alleKorrekturen.Concat(gegenUebertrag.Where(Function(p) p.Zeile.KorrekturMenge.HasValue)).ToList()
-        Dim w As String
+        Dim kurz As String
         If satz.Count > 0 Then
-            w = b & " widerspricht " & BelegListe(satz) &
+            kurz = b & " widerspricht " & BelegListe(satz) &
                 If(quellen.Count > 0, " und nennt eine andere Zahl", "")
         ElseIf alleKorrekturen.Count > 0 Then
-            w = b & " nennt eine andere Zahl für den Saldo " & LtNamen(welt, alleKorrekturen)
+            kurz = b & " nennt eine andere Zahl für den Saldo " & LtNamen(welt, alleKorrekturen)
         Else
             ' nur Zustimmungen: die einzelnen Buchungen und die ueber den Uebertrag getrennt nennen
             Dim einzeln As Integer = spaet.Count - spurBuchungen.Count
@@ -520,12 +520,12 @@ Public Module Texte
             If einzeln > 0 OrElse spurBuchungen.Count = 0 Then _
                 teile.Add(Anzahl(einzeln, "Buchung", "Buchungen"))
             If spurBuchungen.Count > 0 Then teile.Add("dem Übertrag " & LtNamen(welt, spurBuchungen))
-            w = b & " hat " & BelegListe(teile) & " zugestimmt"
+            kurz = b & " hat " & BelegListe(teile) & " zugestimmt"
         End If
 
         Dim t As New List(Of String)()
         ' The Stichtag text is what appears after "Bestätigung per".
-        t.Add(Kopfzeile(bestaetigtAm, w, stichtagText))
+        t.Add(Kopfzeile(bestaetigtAm, kurz, stichtagText))
         ' die einzelnen Buchungen, nach LT und Zeit sortiert
         Dim buchungen As List(Of Pruefergebnis) = zeilen.Where(
             Function(x) x.Zeile.IstBuchungsgenau AndAlso Not spurBuchungen.Contains(x)).OrderBy(
@@ -564,13 +564,13 @@ Public Module Texte
                   " widersprochen); " & String.Join(", ", teile) & " (" & BelegListe(belege) & ").")
         Next
         ' ein Widerspruch zum Saldo betrifft alle Buchungen des LT, nicht nur diesen Beleg
-        For Each t0 As Pruefergebnis In widerspruchZumSaldo
-            t.Add("Betrifft alle " & welt.Lt(t0.Zeile.LtKey) & "-Buchungen mit " & b &
+        For Each widerspruch As Pruefergebnis In widerspruchZumSaldo
+            t.Add("Betrifft alle " & welt.Lt(widerspruch.Zeile.LtKey) & "-Buchungen mit " & b &
                   ", nicht nur diesen Beleg.")
         Next
         ' ein Widerspruch, der den Uebertrag nennt, erklaert, welcher Uebertrag es ist
-        For Each t0 As Pruefergebnis In gegenUebertrag
-            Dim z As Bestaetigung = t0.Zeile
+        For Each widerspruch As Pruefergebnis In gegenUebertrag
+            Dim z As Bestaetigung = widerspruch.Zeile
             Dim lt As String = welt.Lt(z.LtKey)
             t.Add(UebertragMerkmal & lt & "-Buchungen mit " & b &
                   " bis " & Stichtag(z.UebertragBis) & ", nicht nur diesen Beleg.")
@@ -613,7 +613,7 @@ Public Module Texte
         t.Add(Vorgangszeile(erste.CloudConfirmationId))
         Return New Zettelabsatz() With {
             .Zeitpunkt = erste.Zeitpunkt, .PartnerTpKey = erste.TpKey, .Vorgang = erste.CloudConfirmationId,
-            .Kurz = w, .Quelle = "Rückmeldung vom " & bestaetigtAm & If(stichtagText = "", "", " (per " & stichtagText & ")"),
+            .Kurz = kurz, .Quelle = "Rückmeldung vom " & bestaetigtAm & If(stichtagText = "", "", " (per " & stichtagText & ")"),
             .Text = String.Join(Umbruch, t)}
     End Function
 
@@ -633,10 +633,10 @@ Public Module Texte
         Dim bestaetigtAm As String = Datum(erster.BestaetigtUmZeit, heute)
         Dim stichtagText As String = Stichtag(erster.Stichtag)
         ' die Kurzform nennt die Anzahl der widersprochenen Buchungen
-        Dim w As String = b & " widerspricht " & anzahl.ToString(CultureInfo.InvariantCulture) & SammelMerkmal(lt) &
+        Dim kurz As String = b & " widerspricht " & anzahl.ToString(CultureInfo.InvariantCulture) & SammelMerkmal(lt) &
                           a & If(korrekturen.Count > 0, ", nennt eine andere Zahl", "") & SammelKeiner
         Dim teile As New List(Of String)()
-        teile.Add(Kopfzeile(bestaetigtAm, w, stichtagText))
+        teile.Add(Kopfzeile(bestaetigtAm, kurz, stichtagText))
         Dim belege As New List(Of String)()
         ' Unlike the Übertrag line in Rueckmeldungsabsatz, the Belege are listed newest first
         ' here.
@@ -663,22 +663,22 @@ Public Module Texte
         teile.Add(Vorgangszeile(erster.CloudConfirmationId))
         Return New Zettelabsatz() With {
             .Zeitpunkt = erster.Zeitpunkt, .PartnerTpKey = erster.TpKey, .Vorgang = erster.CloudConfirmationId,
-            .Kurz = w, .Quelle = "Rückmeldung vom " & bestaetigtAm & If(stichtagText = "", "", " (per " & stichtagText & ")"),
+            .Kurz = kurz, .Quelle = "Rückmeldung vom " & bestaetigtAm & If(stichtagText = "", "", " (per " & stichtagText & ")"),
             .Text = String.Join(Umbruch, teile)}
     End Function
 
     Public Function Hinweisabsatz(ByVal welt As Weltbild, ByVal h As Hinweis, ByVal heute As Date) As Zettelabsatz
         Dim erkanntAm As String = Datum(h.ErkanntUmZeit, heute)
-        Dim w As String = HinweisKurz(welt, h)
+        Dim kurz As String = HinweisKurz(welt, h)
         Dim teile As New List(Of String)()
-        teile.Add(Kopfzeile(erkanntAm, w, ""))
+        teile.Add(Kopfzeile(erkanntAm, kurz, ""))
         If Not String.IsNullOrWhiteSpace(h.Text) Then teile.Add(h.Text.Trim())
         If Not String.IsNullOrWhiteSpace(h.Stichtag) Then teile.Add("Betrifft die Bestätigung per " & Stichtag(h.Stichtag) & ".")
         ' The Vorgangszeile ends the paragraph here too; Spur relies on that.
         teile.Add(Vorgangszeile(h.CloudHinweisId))
         Return New Zettelabsatz() With {
             .Zeitpunkt = h.Zeitpunkt, .PartnerTpKey = h.TpKey, .Vorgang = h.CloudHinweisId,
-            .Kurz = w, .Quelle = "Mail-Hinweis vom " & erkanntAm,
+            .Kurz = kurz, .Quelle = "Mail-Hinweis vom " & erkanntAm,
             .Text = String.Join(Umbruch, teile)}
     End Function
 
@@ -755,7 +755,7 @@ Public Module Texte
             Next
             If belege.Count > 0 Then satz &= ": Widerspruch zu " & BelegListe(belege) & " (Wiedervorlage dort)"
         End If
-        Bemerkung = satz & ". Vorgangsnummer: " & z.CloudConfirmationId
+        Return satz & ". Vorgangsnummer: " & z.CloudConfirmationId
     End Function
 
     Public Function NichtUebernommenText(ByVal welt As Weltbild, ByVal p As Pruefergebnis, ByVal heute As Date) As String
@@ -908,7 +908,7 @@ Public Module Texte
         Dim s As String = String.Join(", ", teile) & "."
         ' Only the first character is upper-cased, and "Fertig. " is added only after the changes
         ' have been written.
-        Zusammenfassung = If(geschrieben, "Fertig. ", "") & Char.ToUpper(s(0), CultureInfo.InvariantCulture) & s.Substring(1)
+        Return If(geschrieben, "Fertig. ", "") & Char.ToUpper(s(0), CultureInfo.InvariantCulture) & s.Substring(1)
     End Function
 
     ''' <summary>Ob ein Text unveraendert durch die Windows-1252-Grenze von Confirm geht.</summary>

@@ -134,8 +134,7 @@ Public Class Weltbild
         If Not FruehereEntscheidungen.TryGetValue(bewegungKey, liste) Then Return Nothing
         Dim alt As FruehererWiderspruch = Nothing
         For Each fruehere In liste
-            If fruehere.TpKey <> tpKey Then
-            Else
+            If fruehere.TpKey = tpKey Then
                 ' Only decisions strictly before the requested time count. On equal times the
                 ' first one in the list is kept.
                 If fruehere.Zeit < zeitpunkt AndAlso (alt Is Nothing OrElse fruehere.Zeit > alt.Zeit) Then alt = fruehere
@@ -174,10 +173,10 @@ Public Class Weltbild
             Next
             _uebertragIndexAnzahl = stand
         End If
-        Dim liste2 As List(Of KeyValuePair(Of Decimal, FruehererWiderspruch)) = Nothing
-        If Not _uebertragIndex.TryGetValue(tpKey.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & ltKey.ToString(Globalization.CultureInfo.InvariantCulture), liste2) Then Return Nothing
+        Dim antworten As List(Of KeyValuePair(Of Decimal, FruehererWiderspruch)) = Nothing
+        If Not _uebertragIndex.TryGetValue(tpKey.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & ltKey.ToString(Globalization.CultureInfo.InvariantCulture), antworten) Then Return Nothing
         Dim letzte As FruehererWiderspruch = Nothing
-        For Each paar In liste2
+        For Each paar In antworten
             Dim alte As FruehererWiderspruch = paar.Value
             ' An answer counts only if it was given before the requested time and its boundary
             ' lies after the booking time. The boundary is midnight at the start of the day

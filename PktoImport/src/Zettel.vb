@@ -54,7 +54,7 @@ Public Class Zettelauftrag
             ' Paragraphs are joined newest first by Zeitpunkt, with a "----" line between them;
             ' equal times keep the order they were added. Example: times 5 and 2 give the text of
             ' 5, then "----", then the text of 2. No paragraphs give an empty string.
-            Return String.Join(Texte.Umbruch & "----" & Texte.Umbruch, _absaetze.OrderByDescending(Function(a) a.Zeitpunkt).ToList().Select(Function(a) a.Text))
+            Return String.Join(Texte.Umbruch & Texte.Trenner & Texte.Umbruch, _absaetze.OrderByDescending(Function(a) a.Zeitpunkt).Select(Function(a) a.Text))
         End Get
     End Property
 End Class
@@ -96,8 +96,8 @@ Public Class Importergebnis
     Private ReadOnly _zeilen As New List(Of Vorschauzeile)
     Private ReadOnly _saetze As New List(Of String)
 
-    Private ReadOnly _zeilenKeys As New List(Of Long)       'alle Zeilen-Kopfstands-Keys = alle Balken in der Rückmeldungsdatei-Theke
-    Private ReadOnly _hinweisKeys As New List(Of Long)      'alle Hinweis-Kopfstand-Keys = alle Pfeile in der Hinweis-Theke
+    Private ReadOnly _zeilenKeys As New List(Of Long)       'die Keys der Rückmeldungszeilen, die der Plan umfasst
+    Private ReadOnly _hinweisKeys As New List(Of Long)      'die Keys der Hinweise, die der Plan umfasst
 
     Public Property Zusammenfassung As String = ""
     Public Property Signatur As String = ""
