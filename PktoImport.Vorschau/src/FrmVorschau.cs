@@ -169,20 +169,19 @@ namespace PktoImport.Vorschau
         private List<string> PluginSaetze()
         {
             var saetze = new List<string>();
-            object o = _kontext;
+            var v = _kontext as IVorschauKontext;
             // Without IVorschauKontext there are no extra sentences. This is not an error.
-            if (!(o is IVorschauKontext)) return saetze;
-            var v = (IVorschauKontext)o;
+            if (v == null) return saetze;
             if (!string.IsNullOrEmpty(v.Rechtehinweis)) saetze.Add(v.Rechtehinweis);
             return saetze;
         }
 
         private string Datenbankwarnung()
         {
-            object o = _kontext;
-            if (!(o is IVorschauKontext)) return "";
+            var v = _kontext as IVorschauKontext;
+            if (v == null) return "";
             // Datenbankhinweis may be null or empty. Callers test with IsNullOrEmpty.
-            return ((IVorschauKontext)o).Datenbankhinweis;
+            return v.Datenbankhinweis;
         }
 
         private int Zeilenhoehe()
@@ -289,21 +288,21 @@ namespace PktoImport.Vorschau
             }
             else
             {
-                var min = new List<string>();
-                min.Add(_ergebnis.Zusammenfassung);
+                var summe = new List<string>();
+                summe.Add(_ergebnis.Zusammenfassung);
                 if (_ergebnis.Geschrieben)
                 {
-                    foreach (string s in _ergebnis.Saetze) min.Add(s);
-                    if (nachher != null) min.AddRange(nachher);
+                    foreach (string s in _ergebnis.Saetze) summe.Add(s);
+                    if (nachher != null) summe.AddRange(nachher);
                     _btnImport.Enabled = false;
                 }
                 else
                 {
-                    min.Add(Vorschautexte.SatzUnten(_kontext is IBelegOeffnen));
+                    summe.Add(Vorschautexte.SatzUnten(_kontext is IBelegOeffnen));
                     // _gesperrt keeps the button off after a failure, even across later refreshes.
                     _btnImport.Enabled = !_gesperrt;
                 }
-                _lblSumme.Text = string.Join(Environment.NewLine, min);
+                _lblSumme.Text = string.Join(Environment.NewLine, summe);
             }
         }
 
@@ -489,10 +488,10 @@ namespace PktoImport.Vorschau
             {
                 _ergebnis = wieder;
                 var nachher = new List<string>();
-                object o = _kontext;
+                var v = _kontext as IVorschauKontext;
                 // Without the interface, or when it reports false, the user is asked to reload the
                 // account.
-                if (!(o is IVorschauKontext) || !((IVorschauKontext)o).KontoNeuLaden())
+                if (v == null || !v.KontoNeuLaden())
                     nachher.Add("Bitte Konto neu laden.");
                 Anzeigen(nachher);
             }

@@ -6,13 +6,11 @@
  */
 
 using System;
-using Microsoft.VisualBasic;
 using Npgsql;
 
 namespace PktoImport.Vorschau
 {
-    [Microsoft.VisualBasic.CompilerServices.StandardModule]
-    public sealed class Meldungen
+    public static class Meldungen
     {
         /// <summary>
         /// Returns the SqlState of a PostgresException, and "" for every other exception or a null
@@ -21,9 +19,8 @@ namespace PktoImport.Vorschau
         public static string Zustand(Exception ex)
         {
             if (ex == null) return "";
-            PostgresException werfer = ex as PostgresException;
-            string st = (werfer == null) ? "" : werfer.SqlState;
-            return st == null ? "" : st;
+            PostgresException postgres = ex as PostgresException;
+            return postgres?.SqlState ?? "";
         }
 
         public static string Uebersetzen(Exception ex)

@@ -6,8 +6,7 @@ using System;
 
 namespace PktoImport.Vorschau
 {
-    [Microsoft.VisualBasic.CompilerServices.StandardModule]
-    internal sealed class Vorschautexte
+    internal static class Vorschautexte
     {
         internal static string Titel()
         {
