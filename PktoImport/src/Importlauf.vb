@@ -167,8 +167,8 @@ Public Class Importlauf
   ''' <summary>Führt den Plan in der gegebenen Transaktion aus. Alles oder nichts.</summary>
   Private Sub Ausfuehren(kontext As IImportKontext, transaktion As NpgsqlTransaction, plan As Importergebnis)
     Dim con = kontext.Verbindung
-    Dim ww = Zeit.JetztWanduhr()
-    Dim tt = Zeit.AlsWanduhr(Date.Now.Date)
+    Dim jetzt = Zeit.JetztWanduhr()
+    Dim heute = Zeit.AlsWanduhr(Date.Now.Date)
     Dim benutzer = kontext.BenutzerName
 
     If plan.Zettel.Count > 0 Then
@@ -190,7 +190,7 @@ Public Class Importlauf
 
     ' Dann die Zettelaufträge.
     For Each zettel In plan.Zettel
-      zettel.Neu = Schreibzugriff.SchreibeZettel(con, transaktion, zettel.KopfKey, zettel.Block, benutzer, ww, tt)
+      zettel.Neu = Schreibzugriff.SchreibeZettel(con, transaktion, zettel.KopfKey, zettel.Block, benutzer, jetzt, heute)
     Next
 
     ' Dann alle Rückmeldungen abschließen.
@@ -208,13 +208,13 @@ Public Class Importlauf
       bewegungskeys.TryGetValue(p, bk)
       bks(i) = bk
     Next
-    Dim anzahl = Schreibzugriff.SetzeStatus(con, transaktion, keys, staende, bks, ww, benutzer)
+    Dim anzahl = Schreibzugriff.SetzeStatus(con, transaktion, keys, staende, bks, jetzt, benutzer)
     ' The rollback in Schreiben makes "nothing changed" true.
     If anzahl <> n Then Throw New InvalidOperationException(anzahl & " von " & n & " Rückmeldungen ließen sich abschließen. Es wurde nichts geändert. Bitte den Import noch einmal öffnen.")
 
     ' Die Hinweise laufen unabhängig von den Rückmeldungen.
     Dim hkeys = plan.Hinweise.Select(Function(h) h.Hinweis.Key).ToArray()
-    Dim hanzahl = Schreibzugriff.SetzeHinweisStatus(con, transaktion, hkeys, ww, benutzer)
+    Dim hanzahl = Schreibzugriff.SetzeHinweisStatus(con, transaktion, hkeys, jetzt, benutzer)
     If hanzahl <> hkeys.Length Then Throw New InvalidOperationException(hanzahl & " von " & hkeys.Length & " Hinweisen ließen sich abschließen. Es wurde nichts geändert. Bitte den Import noch einmal öffnen.")
 
     ' Die Verkettung: Bewegung an den frisch geschriebenen grünen Buchungssatz.

@@ -100,33 +100,33 @@ Public Module Schreibzugriff
 
     ''' <summary>
     ''' Der Zettel am Kopf: ein bestehender bekommt den Block oben, darunter "----" und den
-    ''' bisherigen Text (False); sonst wird er neu angelegt (True). Faellig heute (tt).
+    ''' bisherigen Text (False); sonst wird er neu angelegt (True). Faellig heute.
     ''' </summary>
     Public Function SchreibeZettel(verbindung As NpgsqlConnection, transaktion As NpgsqlTransaction,
                                    kopfKey As Long, block As String, benutzer As String,
-                                   ww As Long, tt As Long) As Boolean
+                                   jetzt As Long, heute As Long) As Boolean
         Using c As New NpgsqlCommand(
-                "UPDATE wiedervorlage SET wvtext = @block || @trenner || COALESCE(wvtext, ''), faellig_zeit = @tt," &
-                "       benutzer = @benutzer, geaendert_um_zeit = @ww" &
+                "UPDATE wiedervorlage SET wvtext = @block || @trenner || COALESCE(wvtext, ''), faellig_zeit = @heute," &
+                "       benutzer = @benutzer, geaendert_um_zeit = @jetzt" &
                 " WHERE key = (SELECT max(key) FROM wiedervorlage WHERE bewegung_kopf_key = @kopf)",
                 verbindung, transaktion)
             c.Parameters.AddWithValue("block", NpgsqlDbType.Text, block)
             c.Parameters.AddWithValue("trenner", NpgsqlDbType.Text, Texte.Umbruch & Texte.Trenner & Texte.Umbruch)
-            c.Parameters.AddWithValue("tt", NpgsqlDbType.Numeric, CDec(tt))
+            c.Parameters.AddWithValue("heute", NpgsqlDbType.Numeric, CDec(heute))
             c.Parameters.AddWithValue("benutzer", NpgsqlDbType.Text, benutzer)
-            c.Parameters.AddWithValue("ww", NpgsqlDbType.Numeric, CDec(ww))
+            c.Parameters.AddWithValue("jetzt", NpgsqlDbType.Numeric, CDec(jetzt))
             c.Parameters.AddWithValue("kopf", NpgsqlDbType.Numeric, CDec(kopfKey))
             If c.ExecuteNonQuery() > 0 Then Return False
         End Using
         Using c As New NpgsqlCommand(
                 "INSERT INTO wiedervorlage (bewegung_kopf_key, wvtext, faellig_zeit, benutzer, geaendert_um_zeit)" &
-                " VALUES (@kopf, @block, @tt, @benutzer, @ww)",
+                " VALUES (@kopf, @block, @heute, @benutzer, @jetzt)",
                 verbindung, transaktion)
             c.Parameters.AddWithValue("kopf", NpgsqlDbType.Numeric, CDec(kopfKey))
             c.Parameters.AddWithValue("block", NpgsqlDbType.Text, block)
-            c.Parameters.AddWithValue("tt", NpgsqlDbType.Numeric, CDec(tt))
+            c.Parameters.AddWithValue("heute", NpgsqlDbType.Numeric, CDec(heute))
             c.Parameters.AddWithValue("benutzer", NpgsqlDbType.Text, benutzer)
-            c.Parameters.AddWithValue("ww", NpgsqlDbType.Numeric, CDec(ww))
+            c.Parameters.AddWithValue("jetzt", NpgsqlDbType.Numeric, CDec(jetzt))
             c.ExecuteNonQuery()
         End Using
         Return True
@@ -138,17 +138,17 @@ Public Module Schreibzugriff
     ''' </summary>
     Public Function SetzeStatus(verbindung As NpgsqlConnection, transaktion As NpgsqlTransaction,
                                 keys As Long(), staende As String(), bks As Long(),
-                                ww As Long, benutzer As String) As Integer
+                                jetzt As Long, benutzer As String) As Integer
         Using c As New NpgsqlCommand(
                 "UPDATE pkto_ext.saldo_bestaetigung s SET status = u.stand, import_valid_key = NULLIF(u.bk, 0)," &
-                "       importiert_um_zeit = @ww, importiert_von = @benutzer" &
+                "       importiert_um_zeit = @jetzt, importiert_von = @benutzer" &
                 "  FROM unnest(CAST(@k AS bigint[]), CAST(@s AS text[]), CAST(@v AS bigint[])) AS u(zeile, stand, bk)" &
                 " WHERE s.key = u.zeile AND s.status = 'pending'",
                 verbindung, transaktion)
             c.Parameters.AddWithValue("k", NpgsqlDbType.Array Or NpgsqlDbType.Bigint, keys)
             c.Parameters.AddWithValue("s", NpgsqlDbType.Array Or NpgsqlDbType.Text, staende)
             c.Parameters.AddWithValue("v", NpgsqlDbType.Array Or NpgsqlDbType.Bigint, bks)
-            c.Parameters.AddWithValue("ww", NpgsqlDbType.Numeric, CDec(ww))
+            c.Parameters.AddWithValue("jetzt", NpgsqlDbType.Numeric, CDec(jetzt))
             c.Parameters.AddWithValue("benutzer", NpgsqlDbType.Text, benutzer)
             Return c.ExecuteNonQuery()
         End Using
@@ -156,13 +156,13 @@ Public Module Schreibzugriff
 
     ''' <summary>Die noch offenen Hinweise auf 'imported'; gibt ihre Zahl zurueck.</summary>
     Public Function SetzeHinweisStatus(verbindung As NpgsqlConnection, transaktion As NpgsqlTransaction,
-                                       keys As Long(), ww As Long, benutzer As String) As Integer
+                                       keys As Long(), jetzt As Long, benutzer As String) As Integer
         Using c As New NpgsqlCommand(
-                "UPDATE pkto_ext.hinweis SET status = 'imported', importiert_um_zeit = @ww, importiert_von = @benutzer" &
+                "UPDATE pkto_ext.hinweis SET status = 'imported', importiert_um_zeit = @jetzt, importiert_von = @benutzer" &
                 " WHERE key = ANY(@k) AND status = 'pending'",
                 verbindung, transaktion)
             c.Parameters.AddWithValue("k", NpgsqlDbType.Array Or NpgsqlDbType.Bigint, keys)
-            c.Parameters.AddWithValue("ww", NpgsqlDbType.Numeric, CDec(ww))
+            c.Parameters.AddWithValue("jetzt", NpgsqlDbType.Numeric, CDec(jetzt))
             c.Parameters.AddWithValue("benutzer", NpgsqlDbType.Text, benutzer)
             Return c.ExecuteNonQuery()
         End Using
